@@ -1,0 +1,3 @@
+Public Class PolylineEditDialog
+
+End Class
