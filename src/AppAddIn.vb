@@ -405,7 +405,9 @@ Public NotInheritable Class AppAddIn
                                             ' In middle mode the neighbours of insertion index n
                                             ' are Points(n - 1) and Points(n). Example: for n = 2
                                             ' the point is compared with Points(1) and Points(2).
-                                            If polyline.Points(intParam3.Value).Equals(pointParam4.Point) = True OrElse polyline.Points(intParam3.Value - 1).Equals(pointParam4.Point) = True Then
+                                            ' n is clamped as editLine clamps it.
+                                            Dim n As Integer = Math.Min(intParam3.Value, polyline.PointCount - 1)
+                                            If polyline.Points(n).Equals(pointParam4.Point) = True OrElse polyline.Points(n - 1).Equals(pointParam4.Point) = True Then
                                                 pointParam4.SetEmpty()
                                                 Return False
                                             End If

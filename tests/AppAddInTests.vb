@@ -125,6 +125,10 @@ Public Class AppAddInTests
         Assert.Equal(2, CType(command.GetParameterItemByID(3), IntegerParameterItem).Value)
         command.Input(4, P(10, 0))
         Assert.True(command.GetParameterItemByID(4).IsEmpty)
+        ' A number past the end is clamped to 3, whose neighbours are Points(2) and Points(3).
+        command.Input(3, 9)
+        command.Input(4, P(10, 10))
+        Assert.True(command.GetParameterItemByID(4).IsEmpty)
         Assert.Equal(4, polyline.PointCount)
     End Sub
 
