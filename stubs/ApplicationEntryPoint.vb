@@ -49,10 +49,8 @@ Namespace System.AddIn
         End Sub
 
         Public Sub New(ByVal name As String)
-            Me.Name = name
         End Sub
 
-        Public ReadOnly Property Name As String
         Public Property Version As String
         Public Property Publisher As String
         Public Property Description As String

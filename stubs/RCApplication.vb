@@ -13,14 +13,7 @@ Namespace RootPro
         Inherits Attribute
 
         Public Sub New(ByVal guid As String, ByVal name As String, ByVal description As String)
-            Me.Guid = New Guid(guid)
-            Me.Name = name
-            Me.Description = description
         End Sub
-
-        Public ReadOnly Property Guid As Guid
-        Public ReadOnly Property Name As String
-        Public ReadOnly Property Description As String
     End Class
 
     Public Interface IRCCommand
