@@ -301,7 +301,7 @@ Public NotInheritable Class AppAddIn
             Case Else
                 Select Case editType
                     Case AppAddIn.EditType.EditTypeAdd
-                        Dim splitShape As Shape = shapeParam1.Shape.Shape
+                        Dim splitShape As Shape = If(shapeParam1.IsEmpty, Nothing, shapeParam1.Shape.Shape)
 
                         ' A shape picked in middle mode with no vertex number yet gets one from
                         ' the pick point. A line always gets 1. For a polyline, i+1 is the first

@@ -256,10 +256,10 @@ Namespace RootPro.RootProCAD.Command
 
         Public Property ShapeTypeFilter As ShapeTypeFilters
 
-        ''' <summary>When empty, a selection whose Shape is Nothing.</summary>
+        ''' <summary>Nothing when empty.</summary>
         Public ReadOnly Property Shape As SelectedShape
             Get
-                Return If(CType(Stored, SelectedShape), New SelectedShape(Nothing, New Point2d))
+                Return CType(Stored, SelectedShape)
             End Get
         End Property
 

@@ -167,9 +167,27 @@ Public Class AppAddInTests
     <Fact>
     Public Sub SwitchingThePositionRebuildsTheVertexNumberAndPointGroups()
         Dim command As Command = Run()
-        command.Input(2, 0)
+        ' No shape is picked yet.
+        InputShowsNoErrorBox(command, 2, 0)
         Assert.Equal("0 編集タイプ|1 図形|2 追加位置|4 追加点", Layout(command))
+        InputShowsNoErrorBox(command, 4, P(5, -5))
         command.Input(2, 1)
         Assert.Equal(AddLayout, Layout(command))
+    End Sub
+
+    ''' <summary>Gives the input; an error box that the add-in shows is closed and fails the test instead of hanging it.</summary>
+    Private Shared Sub InputShowsNoErrorBox(ByVal command As Command, ByVal id As Integer, ByVal value As Object)
+        Dim shown As Boolean = False
+        Dim timer As New System.Windows.Forms.Timer With {.Interval = 20}
+        AddHandler timer.Tick, Sub()
+                                   For Each form As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().ToList()
+                                       shown = True
+                                       form.Close()
+                                   Next
+                               End Sub
+        timer.Start()
+        command.Input(id, value)
+        timer.Dispose()
+        Assert.False(shown)
     End Sub
 End Class
