@@ -70,7 +70,7 @@ Module Program
                 Case "end"
                     AddIn.CommandManager.EndActiveCommand()
                 Case "create", "edit"
-                    Dim points() As Triple = Enumerable.Range(0, (words.Length - 1) \ 2).Select(Function(i) New Triple(n(2 * i + 1), n(2 * i + 2), 0)).ToArray()
+                    Dim points() As Triple = Enumerable.Range(0, (words.Length - 1) \ 2).Select(Function(i) New Triple(n(2 * i + 1), n(2 * i + 2))).ToArray()
                     Dim app As New RCApplication(points)
                     If words(0) = "create" Then
                         LastCommand = Module1.GetCreatePolylineCommand()

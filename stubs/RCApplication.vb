@@ -92,15 +92,13 @@ Namespace RootPro.RCEntities
         Public Sub New()
         End Sub
 
-        Public Sub New(ByVal x As Double, ByVal y As Double, ByVal z As Double)
+        Public Sub New(ByVal x As Double, ByVal y As Double)
             Me.X = x
             Me.Y = y
-            Me.Z = z
         End Sub
 
         Public Property X As Double
         Public Property Y As Double
-        Public Property Z As Double
     End Class
 
     ''' <summary>A polyline through its vertices, in order.</summary>

@@ -9,7 +9,7 @@ Public Class Module1Tests
 
     <Fact>
     Public Sub CreatePolylineAddsOnePolylineThroughThePointsInOrder()
-        Dim app As New RCApplication(New Triple(0, 0, 0), New Triple(5, 5, 0), New Triple(10, 0, 0))
+        Dim app As New RCApplication(New Triple(0, 0), New Triple(5, 5), New Triple(10, 0))
         Module1.GetCreatePolylineCommand().Execute(app)
         Assert.Equal(1, app.Drawing.Count)
         Assert.Equal({"0,0", "5,5", "10,0"}, CType(app.Drawing(0), RCPolyline).Select(Function(t) t.X & "," & t.Y))
@@ -17,7 +17,7 @@ Public Class Module1Tests
 
     <Fact>
     Public Sub CreatePolylineWithOnePointAddsNothing()
-        Dim app As New RCApplication(New Triple(1, 1, 0))
+        Dim app As New RCApplication(New Triple(1, 1))
         Module1.GetCreatePolylineCommand().Execute(app)
         Assert.Equal(0, app.Drawing.Count)
     End Sub
@@ -40,7 +40,7 @@ Public Class Module1Tests
 
     <Fact>
     Public Sub CancelEndsPendingInputAndClosesTheDialog()
-        Dim app As New RCApplication(New Triple(1, 1, 0))
+        Dim app As New RCApplication(New Triple(1, 1))
         Dim command As IRCCommand = Module1.GetEditPolylineCommand()
         Dim closing As Boolean = False
         Dim closedByCancel As Boolean = False
