@@ -94,7 +94,7 @@ Public NotInheritable Class AppAddIn
         Dim s() As String = {"追加", "削除"}
         listParam.Items = s
         AddParametersSub(command, etype)
-        listParam.SelectedIndex = 0
+        listParam.SelectedIndex = AppAddIn.EditType.EditTypeAdd
     End Sub
 
     Private Sub AddParametersSub(ByVal command As Command, ByVal editType As EditType)
@@ -112,7 +112,7 @@ Public NotInheritable Class AppAddIn
                 Dim s() As String = {"始点", "中間", "終点"}
                 listParam.Items = s
                 AddParametersAddSub(command, AppAddIn.AddType.AddTypeMiddle)
-                listParam.SelectedIndex = 1
+                listParam.SelectedIndex = AppAddIn.AddType.AddTypeMiddle
             Case AppAddIn.EditType.EditTypeDelete
                 Dim group1 As CommandParameterGroup = command.ParameterGroups.Add(ParameterItemType.ShapeParameterType, 5, "図形 ")
                 Dim param1 As ShapeParameterItem = CType(group1.CurrentItem, ShapeParameterItem)
@@ -149,7 +149,7 @@ Public NotInheritable Class AppAddIn
         Dim listParam As ListParameterItem = CType(command.GetParameterItemByID(0), ListParameterItem)
         ' Snap is saved and forced only when the command starts in delete mode, and command_End
         ' restores it only then. These two checks must stay paired.
-        If listParam.SelectedIndex = 1 Then
+        If listParam.SelectedIndex = AppAddIn.EditType.EditTypeDelete Then
             userSnapSave()
             pointingSnapStart()
         End If
@@ -159,7 +159,7 @@ Public NotInheritable Class AppAddIn
         Dim command As Command = CType(sender, Command)
         RemoveHandler command.ParameterChanged, AddressOf command_ParameterChanged
         Dim listParam As ListParameterItem = CType(command.GetParameterItemByID(0), ListParameterItem)
-        If listParam.SelectedIndex = 1 Then
+        If listParam.SelectedIndex = AppAddIn.EditType.EditTypeDelete Then
             pointingSnapEnd()
         End If
     End Sub
@@ -257,7 +257,7 @@ Public NotInheritable Class AppAddIn
         Dim editType As EditType = CType(listParam0.SelectedIndex, EditType)
         Select Case currentPrameterId
             Case 0  '編集タイプを変更
-                If listParam0.SelectedIndex = 0 Then
+                If listParam0.SelectedIndex = AppAddIn.EditType.EditTypeAdd Then
                     ' Leaving delete mode restores the snap settings saved when it was entered.
                     pointingSnapEnd()
                     '削除
@@ -308,7 +308,7 @@ Public NotInheritable Class AppAddIn
                         ' segment that holds the closest point, so the new vertex goes before
                         ' Points(i+1). Example: picking on the segment Points(1)–Points(2) gives
                         ' 2. If no segment matches, the value stays 0.
-                        If currentPrameterId = 1 AndAlso listParam2.SelectedIndex = 1 AndAlso intParam3.IsEmpty = True Then
+                        If currentPrameterId = 1 AndAlso listParam2.SelectedIndex = AppAddIn.AddType.AddTypeMiddle AndAlso intParam3.IsEmpty = True Then
                             Dim shapeIndex As Integer
 
                             If TypeOf splitShape Is LineShape Then
@@ -337,7 +337,7 @@ Public NotInheritable Class AppAddIn
 
                         If currentPrameterId = 2 Then
                             Select Case listParam2.SelectedIndex
-                                Case 0, 2 ' 始点／終点を選択した場合
+                                Case AppAddIn.AddType.AddTypeStart, AppAddIn.AddType.AddTypeEnd ' 始点／終点を選択した場合
                                     ' Leaving middle mode drops the vertex number and point
                                     ' groups, then adds the point group alone. Between start and
                                     ' end the layout is already right and is kept.
@@ -359,7 +359,7 @@ Public NotInheritable Class AppAddIn
                                             command.MoveToNextParameter()
                                         End If
                                     End If
-                                Case 1  ' "中間"を選択した場合
+                                Case AppAddIn.AddType.AddTypeMiddle  ' "中間"を選択した場合
                                     ' Middle mode always rebuilds the vertex number and point
                                     ' groups. It also clears the shape, so the next pick derives
                                     ' the vertex number again.
@@ -386,7 +386,7 @@ Public NotInheritable Class AppAddIn
 
                         ' Edit only when a shape and a point are given and, in middle mode, a
                         ' vertex number as well.
-                        If shapeParam1.IsEmpty = False AndAlso pointParam4.IsEmpty = False AndAlso (listParam2.SelectedIndex <> 1 OrElse intParam3.IsEmpty = False) Then
+                        If shapeParam1.IsEmpty = False AndAlso pointParam4.IsEmpty = False AndAlso (listParam2.SelectedIndex <> AppAddIn.AddType.AddTypeMiddle OrElse intParam3.IsEmpty = False) Then
 
                             ' Only a point lying on the shape is checked against its neighbours. A
                             ' point equal to a vertex next to the insertion place is cleared so it
@@ -401,7 +401,7 @@ Public NotInheritable Class AppAddIn
                                 Else
                                     Dim polyline As PolylineShape = CType(splitShape, PolylineShape)
                                     Select Case listParam2.SelectedIndex
-                                        Case 1  '間
+                                        Case AppAddIn.AddType.AddTypeMiddle  '間
                                             ' In middle mode the neighbours of insertion index n
                                             ' are Points(n - 1) and Points(n). Example: for n = 2
                                             ' the point is compared with Points(1) and Points(2).
@@ -411,12 +411,12 @@ Public NotInheritable Class AppAddIn
                                                 pointParam4.SetEmpty()
                                                 Return False
                                             End If
-                                        Case 0  '始点
+                                        Case AppAddIn.AddType.AddTypeStart  '始点
                                             If polyline.Points(0).Equals(pointParam4.Point) = True OrElse polyline.Points(1).Equals(pointParam4.Point) = True Then
                                                 pointParam4.SetEmpty()
                                                 Return False
                                             End If
-                                        Case 2  '終点
+                                        Case AppAddIn.AddType.AddTypeEnd  '終点
                                             If polyline.Points(polyline.PointCount - 1).Equals(pointParam4.Point) = True OrElse polyline.Points(polyline.PointCount - 2).Equals(pointParam4.Point) = True Then
                                                 pointParam4.SetEmpty()
                                                 Return False
