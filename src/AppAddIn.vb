@@ -100,10 +100,10 @@ Public NotInheritable Class AppAddIn
     Private Sub AddParametersSub(ByVal command As Command, ByVal editType As EditType)
         Select Case editType
             Case AppAddIn.EditType.EditTypeAdd
-                Dim group0 As CommandParameterGroup = command.ParameterGroups.Add(ParameterItemType.ShapeParameterType, 1, "図形 ")
-                Dim param0 As ShapeParameterItem = CType(group0.CurrentItem, ShapeParameterItem)
-                param0.ShapeTypeFilter = ShapeTypeFilters.Polyline Or ShapeTypeFilters.Line
-                param0.Description = "線または連続線を指定します。"
+                Dim shapeGroup As CommandParameterGroup = command.ParameterGroups.Add(ParameterItemType.ShapeParameterType, 1, "図形 ")
+                Dim shapeParam As ShapeParameterItem = CType(shapeGroup.CurrentItem, ShapeParameterItem)
+                shapeParam.ShapeTypeFilter = ShapeTypeFilters.Polyline Or ShapeTypeFilters.Line
+                shapeParam.Description = "線または連続線を指定します。"
 
                 Dim group1 As CommandParameterGroup = command.ParameterGroups.Add(ParameterItemType.ListParameterType, 2, "追加位置")
                 Dim listParam As ListParameterItem = CType(command.GetParameterItemByID(2), ListParameterItem)
@@ -114,16 +114,16 @@ Public NotInheritable Class AppAddIn
                 AddParametersAddSub(command, AppAddIn.AddType.AddTypeMiddle)
                 listParam.SelectedIndex = AppAddIn.AddType.AddTypeMiddle
             Case AppAddIn.EditType.EditTypeDelete
-                Dim group1 As CommandParameterGroup = command.ParameterGroups.Add(ParameterItemType.ShapeParameterType, 5, "図形 ")
-                Dim param1 As ShapeParameterItem = CType(group1.CurrentItem, ShapeParameterItem)
-                param1.ShapeTypeFilter = ShapeTypeFilters.Polyline
-                param1.Description = "連続線を指定します。"
+                Dim shapeGroup As CommandParameterGroup = command.ParameterGroups.Add(ParameterItemType.ShapeParameterType, 5, "図形 ")
+                Dim shapeParam As ShapeParameterItem = CType(shapeGroup.CurrentItem, ShapeParameterItem)
+                shapeParam.ShapeTypeFilter = ShapeTypeFilters.Polyline
+                shapeParam.Description = "連続線を指定します。"
 
-                Dim group0 As CommandParameterGroup = command.ParameterGroups.Add(ParameterItemType.PointParameterType, 6, "削除点")
-                Dim param0 As PointParameterItem = CType(command.GetParameterItemByID(6), PointParameterItem)
-                param0.Description = "削除する頂点を指定します。"
-                Dim intParam0 As IntegerParameterItem = CType(group0.Items.Add(ParameterItemType.IntegerParameterType, 7, "頂点番号"), IntegerParameterItem)
-                intParam0.Description = "削除する頂点の番号を指定します。"
+                Dim pointGroup As CommandParameterGroup = command.ParameterGroups.Add(ParameterItemType.PointParameterType, 6, "削除点")
+                Dim pointParam As PointParameterItem = CType(command.GetParameterItemByID(6), PointParameterItem)
+                pointParam.Description = "削除する頂点を指定します。"
+                Dim vertexNumberParam As IntegerParameterItem = CType(pointGroup.Items.Add(ParameterItemType.IntegerParameterType, 7, "頂点番号"), IntegerParameterItem)
+                vertexNumberParam.Description = "削除する頂点の番号を指定します。"
         End Select
     End Sub
 
@@ -131,14 +131,14 @@ Public NotInheritable Class AppAddIn
         Select Case addType
             Case AppAddIn.AddType.AddTypeMiddle
                 command.ParameterGroups.Add(ParameterItemType.IntegerParameterType, 3, "頂点番号")
-                Dim intParam0 As IntegerParameterItem = CType(command.GetParameterItemByID(3), IntegerParameterItem)
-                intParam0.Description = "追加する頂点の番号を指定します。"
+                Dim vertexNumberParam As IntegerParameterItem = CType(command.GetParameterItemByID(3), IntegerParameterItem)
+                vertexNumberParam.Description = "追加する頂点の番号を指定します。"
             Case AppAddIn.AddType.AddTypeStart
             Case AppAddIn.AddType.AddTypeEnd
         End Select
         command.ParameterGroups.Add(ParameterItemType.PointParameterType, 4, "追加点")
-        Dim param0 As PointParameterItem = CType(command.GetParameterItemByID(4), PointParameterItem)
-        param0.Description = "追加する頂点を指定します。"
+        Dim pointParam As PointParameterItem = CType(command.GetParameterItemByID(4), PointParameterItem)
+        pointParam.Description = "追加する頂点を指定します。"
     End Sub
 
     Private Sub command_Begin(ByVal sender As Object, ByVal e As RootPro.RootProCAD.Command.CommandBeginEventArgs)
@@ -393,8 +393,8 @@ Public NotInheritable Class AppAddIn
                             ' can be entered again.
                             If splitShape.IsPointOnShape(pointParam4.Point) = True Then
                                 If TypeOf splitShape Is LineShape Then
-                                    Dim polyline As LineShape = CType(splitShape, LineShape)
-                                    If polyline.StartPoint.Equals(pointParam4.Point) = True OrElse polyline.EndPoint.Equals(pointParam4.Point) = True Then
+                                    Dim line As LineShape = CType(splitShape, LineShape)
+                                    If line.StartPoint.Equals(pointParam4.Point) = True OrElse line.EndPoint.Equals(pointParam4.Point) = True Then
                                         pointParam4.SetEmpty()
                                         Return False
                                     End If
@@ -441,8 +441,8 @@ Public NotInheritable Class AppAddIn
                             If shapeParam5.IsEmpty = True Then
                                 ' 削除する点が与えられた場合は、その頂点を含む図形を検索する
                                 ' 削除する頂点がない場合は戻り
-                                Dim doc1 As Document = ActiveDocument
-                                Dim drawing As Drawing = doc1.CurrentDrawing
+                                Dim doc As Document = ActiveDocument
+                                Dim drawing As Drawing = doc.CurrentDrawing
                                 If drawing.Shapes.Count = 0 Then
                                     e.CommandState = CommandState.DiscardChanges
                                     Return False
@@ -558,29 +558,29 @@ Public NotInheritable Class AppAddIn
 
         Select Case listParam0.SelectedIndex
             Case AppAddIn.EditType.EditTypeAdd
-                Dim polyline As Shape = shapeParam1.Shape.Shape
+                Dim splitShape As Shape = shapeParam1.Shape.Shape
                 ' A line cannot take an inserted point. It is deleted and a new three-point
                 ' polyline is added in its place, so the result is a different shape object.
-                If TypeOf polyline Is LineShape Then
+                If TypeOf splitShape Is LineShape Then
                     ' 線だった場合
                     Dim drawing As Drawing = doc.CurrentDrawing
-                    Dim pP(2) As Geometry.Point2d
+                    Dim points(2) As Geometry.Point2d
                     Select Case listParam2.SelectedIndex
                         Case AppAddIn.AddType.AddTypeStart  ' 始点の場合
-                            pP(0) = pointParam4.Point
-                            pP(1) = CType(polyline, LineShape).StartPoint
-                            pP(2) = CType(polyline, LineShape).EndPoint
+                            points(0) = pointParam4.Point
+                            points(1) = CType(splitShape, LineShape).StartPoint
+                            points(2) = CType(splitShape, LineShape).EndPoint
                         Case AppAddIn.AddType.AddTypeMiddle ' 中間点の場合
-                            pP(0) = CType(polyline, LineShape).StartPoint
-                            pP(1) = pointParam4.Point
-                            pP(2) = CType(polyline, LineShape).EndPoint
+                            points(0) = CType(splitShape, LineShape).StartPoint
+                            points(1) = pointParam4.Point
+                            points(2) = CType(splitShape, LineShape).EndPoint
                         Case AppAddIn.AddType.AddTypeEnd    ' 終点の場合
-                            pP(0) = CType(polyline, LineShape).StartPoint
-                            pP(1) = CType(polyline, LineShape).EndPoint
-                            pP(2) = pointParam4.Point
+                            points(0) = CType(splitShape, LineShape).StartPoint
+                            points(1) = CType(splitShape, LineShape).EndPoint
+                            points(2) = pointParam4.Point
                     End Select
-                    CType(polyline, LineShape).Delete()
-                    drawing.Shapes.AddPolyline(pP)
+                    CType(splitShape, LineShape).Delete()
+                    drawing.Shapes.AddPolyline(points)
                 Else
                     Dim index As Integer
                     Select Case listParam2.SelectedIndex
@@ -591,16 +591,16 @@ Public NotInheritable Class AppAddIn
                             ' point goes before the last vertex. Example: with PointCount 4 and
                             ' the value 7, the index is 3 and the point lands between Points(2)
                             ' and Points(3).
-                            If CType(polyline, PolylineShape).PointCount <= intParam3.Value Then
-                                index = CType(polyline, PolylineShape).PointCount - 1
+                            If CType(splitShape, PolylineShape).PointCount <= intParam3.Value Then
+                                index = CType(splitShape, PolylineShape).PointCount - 1
                             Else
                                 index = intParam3.Value
                             End If
                         Case AppAddIn.AddType.AddTypeEnd
                             ' An index equal to PointCount appends after the last vertex.
-                            index = CType(polyline, PolylineShape).PointCount
+                            index = CType(splitShape, PolylineShape).PointCount
                     End Select
-                    CType(polyline, PolylineShape).InsertPoint(index, pointParam4.Point)
+                    CType(splitShape, PolylineShape).InsertPoint(index, pointParam4.Point)
                 End If
             Case AppAddIn.EditType.EditTypeDelete
                 Dim polyline As PolylineShape = CType(shapeParam5.Shape.Shape, PolylineShape)
