@@ -105,7 +105,7 @@ Public NotInheritable Class AppAddIn
                 shapeParam.ShapeTypeFilter = ShapeTypeFilters.Polyline Or ShapeTypeFilters.Line
                 shapeParam.Description = "線または連続線を指定します。"
 
-                Dim group1 As CommandParameterGroup = command.ParameterGroups.Add(ParameterItemType.ListParameterType, 2, "追加位置")
+                command.ParameterGroups.Add(ParameterItemType.ListParameterType, 2, "追加位置")
                 Dim listParam As ListParameterItem = CType(command.GetParameterItemByID(2), ListParameterItem)
                 listParam.Description = "追加する位置を指定します。"
                 ' Middle, at index 1, is the default, so the vertex number group is built here.
@@ -167,7 +167,6 @@ Public NotInheritable Class AppAddIn
     Private Sub command_ParameterChanged(ByVal sender As Object, ByVal e As RootPro.RootProCAD.Command.CommandParameterChangedEventArgs)
         Dim doc As Document = ActiveDocument
         Dim command As Command = CType(sender, Command)
-        Dim currentPrameterId As Integer = e.ParameterID
 
         ' パラメータのチェックと作図
         Dim isChecked As Boolean = False
@@ -204,8 +203,6 @@ Public NotInheritable Class AppAddIn
 
     ''' <summary>パラメータのチェックとパラメータの状態切り替え</summary>
     Private Function checkParam(ByVal command As Command, ByVal e As RootPro.RootProCAD.Command.CommandParameterChangedEventArgs) As Boolean
-        Dim rtnValue As Boolean = True
-
         Dim currentPrameterId As Integer = e.ParameterID
         Dim listParam0 As ListParameterItem = CType(command.GetParameterItemByID(0), ListParameterItem)
         Dim shapeParam1 As ShapeParameterItem = CType(command.GetParameterItemByID(1), ShapeParameterItem)
@@ -541,7 +538,7 @@ Public NotInheritable Class AppAddIn
                         End If
                 End Select
         End Select
-        Return rtnValue
+        Return True
     End Function
 
     Private Sub editLine(ByVal command As Command)

@@ -9,8 +9,7 @@ Public Module Module1
     Public Function GetCreatePolylineCommand() As RootPro.IRCCommand
         ' Every call builds a new command object, so no field state carries over from one run to
         ' the next.
-        Dim rtnCreatePolylineCommand As New CreatePolylineCommand
-        Return rtnCreatePolylineCommand
+        Return New CreatePolylineCommand
     End Function
 
     'Edit Polyline Command
@@ -18,8 +17,7 @@ Public Module Module1
     <Global.System.AddIn.AddInAttribute()> _
     Public Function GetEditPolylineCommand() As RootPro.IRCCommand
         ' Each request gets a fresh EditPolylineCommand with its field defaults.
-        Dim PolylineEditCommand As New EditPolylineCommand
-        Return PolylineEditCommand
+        Return New EditPolylineCommand
     End Function
 
 
